@@ -117,7 +117,13 @@ Public Class JobTests
     End Function
 
     Sub StartStub()
-        Start({Path.Combine(Root, "stubs", "ServiceStub", "bin", Config, "net48", "ServiceStub.exe"), _url}, True)
+        Dim stub = Start({Path.Combine(Root, "stubs", "ServiceStub", "bin", Config, "net48", "ServiceStub.exe"), _url}, True)
+        AddHandler stub.OutputDataReceived, Sub(sender, e)
+                                                SyncLock _stubLines
+                                                    If e.Data IsNot Nothing Then _stubLines.Add(e.Data)
+                                                End SyncLock
+                                            End Sub
+        stub.BeginOutputReadLine()
         Assert.True(WaitFor(Function()
                                 SyncLock _stubLines
                                     Return _stubLines.Count > 0
@@ -126,19 +132,8 @@ Public Class JobTests
     End Sub
 
     Function Start(args As IEnumerable(Of String), readOutput As Boolean) As Process
-        Dim info As New ProcessStartInfo("mono") With {.WorkingDirectory = _dir, .RedirectStandardOutput = readOutput}
-        For Each arg In args
-            info.ArgumentList.Add(arg)
-        Next
-        Dim p As New Process With {.StartInfo = info}
-        AddHandler p.OutputDataReceived, Sub(sender, e)
-                                             SyncLock _stubLines
-                                                 If e.Data IsNot Nothing Then _stubLines.Add(e.Data)
-                                             End SyncLock
-                                         End Sub
-        p.Start()
+        Dim p = Process.Start(New ProcessStartInfo("mono", args) With {.WorkingDirectory = _dir, .RedirectStandardOutput = readOutput})
         _processes.Add(p)
-        If readOutput Then p.BeginOutputReadLine()
         Return p
     End Function
 
@@ -173,11 +168,7 @@ Public Class JobTests
     End Sub
 
     Shared Function Xdotool(ParamArray args As String()) As String
-        Dim info As New ProcessStartInfo("xdotool") With {.RedirectStandardOutput = True}
-        For Each arg In args
-            info.ArgumentList.Add(arg)
-        Next
-        Using p = Process.Start(info)
+        Using p = Process.Start(New ProcessStartInfo("xdotool", args) With {.RedirectStandardOutput = True})
             Dim text = p.StandardOutput.ReadToEnd()
             p.WaitForExit()
             Return text.Trim()
