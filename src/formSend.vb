@@ -48,8 +48,7 @@ Public Class formSend
         If _serviceUrl.Contains("demo") Then Me.Text += " DEMO"
 
         ' create path to MojERacun folder in ERacun folder.
-        Dim sPath As String = My.Application.Info.DirectoryPath
-        _path = Path.Combine(sPath, _jsonDirName)
+        _path = Path.Combine(My.Application.Info.DirectoryPath, _jsonDirName)
 
         ' create logfile if not exists
         Dim logfile As String = Path.Combine(_path, _logFileName)
@@ -195,8 +194,7 @@ Public Class formSend
         ' Throws if no SupplierInvoiceID element exists, because Item(0) is then Nothing; callers
         ' catch this. Only the first match is used, found by qualified name, so a prefixed tag
         ' would not match.
-        Dim SupplierInvoiceId As String = doc.GetElementsByTagName("SupplierInvoiceID").Item(0).InnerText
-        Return SupplierInvoiceId
+        Return doc.GetElementsByTagName("SupplierInvoiceID").Item(0).InnerText
 
     End Function
 End Class
