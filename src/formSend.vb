@@ -38,7 +38,7 @@ Public Class formSend
             Exit Sub
         End If
 
-        ' URL arguments dans l'ordre:
+        ' Command line arguments in order:
         ' ... URL MOJ-eRACUN servisa (obavezan)
 
 
